@@ -332,9 +332,9 @@ Partial Public Class MainWindow
 
         Dim fsDateStr As String = fsTime.ToString("MM-dd-yyyy")
         FlightDate = fsTime.ToString("yyyy/MM/dd")
-        ' The day digits are replaced by the value of fsLocalDay. For example, "02-01-2024" with
-        ' 15 becomes "02-15-2024".
-        fsDateStr = Strings.Left(fsDateStr, 3) + numberSuffix.ToString + Right(fsDateStr, 5)
+        ' The day digits are replaced by the value of fsLocalDay in two digits. For example,
+        ' "02-01-2024" with 15 becomes "02-15-2024", and with 5 "02-05-2024".
+        fsDateStr = Strings.Left(fsDateStr, 3) + numberSuffix.ToString("00") + Right(fsDateStr, 5)
         LdateTextBox.Text = fsDateStr
 
         fsDateStr = fsTime.ToString("MM-dd-yyyy")
@@ -489,7 +489,9 @@ Partial Public Class MainWindow
                 ElseIf y.Name = "CruisingAlt" Then
                     fltLvlTxtBx.Text = y.InnerText
                 ElseIf y.Name = "FPType" And y.InnerText IsNot "" Then
-                    fltTypeComboBox.SelectedIndex = fltTypeComboBox.FindName(y.InnerText)
+                    For Each planType As ComboBoxItem In fltTypeComboBox.Items
+                        If planType.Content = y.InnerText Then fltTypeComboBox.SelectedItem = planType
+                    Next
                 ElseIf y.Name = "ATCWaypoint" Then
                     ' A waypoint whose last child is ICAO contributes its ident; one ending in
                     ' Descr contributes its id attribute.
@@ -1226,11 +1228,10 @@ Error_Handler:
         CargoWgt = CarTxtBx.Text
         PaxCount = PAXTxtBx.Text
         ' Add the entires in the flight log for individual flight phases to the full flight log
-        Log += "Flight IATA:" + FlightCode + "*Pilot Number:" + pilotNum + "*Company ICAO:" + compICAO + "*"
-        ' Each call appends these entries to Log again. Log is only reset by startLog(True).
-        Log += "Aircraft Type:" + AcftCode + "*Departing Airport: " + ICAO_Orig + "*Destination Airport: " + ICAO_Dest + "*"
-        Log += "Route:" + Strings.Left(Route, 100) + "*Flight Level:" + fltLvlTxtBx.Text + "*"
-        Log += inflightLogData.ToString()
+        Dim reportLog As String = Log + "Flight IATA:" + FlightCode + "*Pilot Number:" + pilotNum + "*Company ICAO:" + compICAO + "*"
+        reportLog += "Aircraft Type:" + AcftCode + "*Departing Airport: " + ICAO_Orig + "*Destination Airport: " + ICAO_Dest + "*"
+        reportLog += "Route:" + Strings.Left(Route, 100) + "*Flight Level:" + fltLvlTxtBx.Text + "*"
+        reportLog += inflightLogData.ToString()
 
         Dim url As String
 
@@ -1267,13 +1268,13 @@ Error_Handler:
             sb.Append("&econmode=false")
         End If
 
-        sb.Append("&rep_url=Dummy&more=0&log=" + Log)
+        sb.Append("&rep_url=Dummy&more=0&log=" + reportLog)
 
         populateServerData = sb.ToString
 
     End Function
     ''' <summary>
-    ''' Calls populateServerData for its field values, which also appends to Log again.
+    ''' Calls populateServerData for its field values.
     ''' </summary>
     Public Function getServerData() As StringBuilder
         Dim sb As New StringBuilder()
@@ -1564,6 +1565,10 @@ Error_Handler:
         Catch
             MsgBox("Error Writing MILALIX.cfg")
         End Try
+    End Sub
+
+    Private Sub aboutMenuItem_Click(sender As Object, e As Windows.RoutedEventArgs) Handles aboutMenuItem.Click
+        MsgBox("MILALIX 10.20")
     End Sub
 
     Private Sub selectIniMenuItem_Click(sender As Object, e As Windows.RoutedEventArgs) Handles selectIniMenuItem.Click
