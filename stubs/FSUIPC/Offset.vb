@@ -24,7 +24,9 @@ Public Class Offset(Of T)
     Private Sub Exchange(simulator As Byte()) Implements IExchangedOffset.Exchange
         Dim bytes As Byte() = ToBytes()
         If bytes.SequenceEqual(lastExchanged) Then
-            Value = FromBytes(simulator.Skip(address).Take(DataLength).ToArray())
+            Dim read(DataLength - 1) As Byte
+            Array.Copy(simulator, address, read, 0, DataLength)
+            Value = FromBytes(read)
             bytes = ToBytes()
         Else
             bytes.CopyTo(simulator, address)
