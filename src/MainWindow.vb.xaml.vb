@@ -855,12 +855,12 @@ Error_Handler:
                         End If
 
                         'Add an Update if position changes significantly (over 100 Ft/3 minutes)
-                        If (fsZuluTime.Subtract(lastPosTime).Minutes) >= 3 Then
-                            ' The enclosing test uses TimeSpan.Minutes, the minute component (0 to
-                            ' 59), not TotalMinutes. A change of more than 100 ft since the last
-                            ' update sets climb (4) or descent (6); otherwise the airborne phase
-                            ' is cruise (5). lastAlt starts at 0, so the first airborne update
-                            ' usually reads as climb.
+                        If (fsZuluTime.Subtract(lastPosTime).TotalMinutes) >= 3 Then
+                            ' The enclosing test counts all minutes since the last update, so a
+                            ' gap of an hour or more also sends one. A change of more than 100 ft
+                            ' since the last update sets climb (4) or descent (6); otherwise the
+                            ' airborne phase is cruise (5). lastAlt starts at 0, so the first
+                            ' airborne update usually reads as climb.
                             If ((lastAlt + 100 < CType(Math.Round((alt.Value * 3.2808)), Double)) And (onGround.Value = 0)) Then
                                 Phase = 4
                             ElseIf (((lastAlt - 100) > CType(Math.Round((alt.Value * 3.2808)), Double)) And (onGround.Value = 0)) Then
@@ -1084,11 +1084,15 @@ Error_Handler:
             End Using
         Catch ex As Exception
             fileName = ""
+            MsgBox("Error Reading " + tmpFileName)
+            iniFileInitStatus = False
+            iniConnectRB.Background = Brushes.Red
+            enableStartLogBtn(FltIATATxtBx.Text, depTxtBx.Text, arrTxtBx.Text, routeTxtBx.Text, iniFileInitStatus, LoggingCanceled)
             Return
         End Try
 
-        ' Missing keys leave "" values but still count as loaded. An unreadable file returns early
-        ' and leaves the previous status.
+        ' Missing keys leave "" values but still count as loaded. An unreadable file is shown and
+        ' marked as missing.
         iniFileInitStatus = True
 
         Try
@@ -1097,6 +1101,7 @@ Error_Handler:
             iniLog = (getItem(procFile, "Log"))
             statusSite = (getItem(procFile, "StatusSite"))
         Catch ex As Exception
+            iniFileInitStatus = False
             Return
         End Try
 
@@ -1120,10 +1125,10 @@ Error_Handler:
             Exit Function
         End If
         Dim index2 As Integer = line.IndexOf(vbLf, index1)
-        ' This assumes CRLF line ends and drops one character before the LF. For example,
-        ' "PilotNumber=123" + CRLF gives "123". If no LF follows the key, index2 is -1 and
-        ' Substring throws.
-        result = line.Substring(index1 + Len(itemName) + 1, index2 - index1 - Len(itemName) - 2)
+        ' The value runs to the LF, or to the end of the text when no LF follows, without the CR
+        ' of a CRLF line end. For example, "PilotNumber=123" + CRLF gives "123".
+        If index2 < 0 Then index2 = line.Length
+        result = line.Substring(index1 + Len(itemName) + 1, index2 - index1 - Len(itemName) - 1).TrimEnd(vbCr)
         getItem = result
     End Function
 
@@ -1248,7 +1253,7 @@ Error_Handler:
 
         sb.Append("&dest=" + ICAO_Dest + "&equipment=" + AcftCode + "&fuel=" + FuelUsed +
                   "&duration=" + DurationTot + "&distance=" + Distance)
-        sb.Append("&comments=" + Comments + "&PAX=" + PaxCount + "&cargo=" + CargoWgt + "&LandingWgt=" + LandingWgt)
+        sb.Append("&comments=" + Uri.EscapeDataString(Comments) + "&PAX=" + PaxCount + "&cargo=" + CargoWgt + "&LandingWgt=" + LandingWgt)
         sb.Append("&AircraftWgt=" & Decimal.Round(CType(aircraftWgt, Decimal)) & "&RemainFuelTime=" + RemainFuelTime)
         sb.Append("&gforce_high=" + gforce_high.ToString(specifier, CultureInfo.InvariantCulture) + "&gforce_low=" + gforce_low.ToString(specifier, CultureInfo.InvariantCulture) + "&MaxGrossWgt=" + MaxGrossWgt)
 
@@ -1268,7 +1273,7 @@ Error_Handler:
             sb.Append("&econmode=false")
         End If
 
-        sb.Append("&rep_url=Dummy&more=0&log=" + reportLog)
+        sb.Append("&rep_url=Dummy&more=0&log=" + Uri.EscapeDataString(reportLog))
 
         populateServerData = sb.ToString
 
@@ -1486,6 +1491,10 @@ Error_Handler:
     ''' </summary>
     Public Sub handleCrash()
 
+        ' Stopping the timer and marking logging as stopped keeps the crash from being handled
+        ' again on the next tick or after a reconnect.
+        flightStatusTimer.Stop()
+        LoggingCanceled = True
         populateServerData()
         startLog(False)
         startLogBtn.IsEnabled = False
@@ -1496,7 +1505,7 @@ Error_Handler:
 
     ''' <summary>
     ''' This takes the first line that contains item anywhere, case-sensitive, and returns it with
-    ''' item removed. A read error returns "".
+    ''' item removed. A missing item or a read error returns "".
     ''' </summary>
     Public Function readCfgFile(ByVal item As String) As String
         Dim cfgPath As String = Nothing
@@ -1520,7 +1529,7 @@ Error_Handler:
             readCfgFile = ""
             Exit Function
         End Try
-        readCfgFile = result
+        readCfgFile = ""
     End Function
     ''' <summary>
     ''' Rewrites the whole file, replacing every line that contains item, and appends item if none
@@ -2242,6 +2251,7 @@ Error_Handler:
 
     Private Sub autosaveMenuItem_Unchecked(sender As Object, e As Windows.RoutedEventArgs) Handles autosaveMenuItem.Unchecked
         autosaveTimer.Stop()
+        RemoveHandler autosaveTimer.Tick, AddressOf autosaveTimer_Tick
         writeCfgFile("autosave=", "false")
     End Sub
 

@@ -28,6 +28,15 @@ Module Program
         ' Flooring leaves a fraction below 1, so minutes stay between 0 and 59.
         result.Minutes = CInt(Math.Floor(minutesDecimal))
         result.Seconds = Math.Round((minutesDecimal - result.Minutes) * 60, 2)
+        ' Seconds that round up to 60 carry into the minutes, and 60 minutes into the degrees.
+        If result.Seconds >= 60 Then
+            result.Seconds = 0
+            result.Minutes += 1
+            If result.Minutes = 60 Then
+                result.Minutes = 0
+                result.Degrees += 1
+            End If
+        End If
 
         Return result
     End Function

@@ -24,6 +24,12 @@ Public Class ProgramTests
         Assert.Equal("E", Program.DecimalToDMS(151.2, False).Direction)
         Assert.Equal("N", Program.DecimalToDMS(0, True).Direction)
         Assert.Equal("E", Program.DecimalToDMS(0, False).Direction)
+
+        ' Seconds that round up to 60 carry into the minutes, and 60 minutes into the degrees.
+        Dim carried As Program.DMS = Program.DecimalToDMS(40.999999999, True)
+        Assert.Equal(41, carried.Degrees)
+        Assert.Equal(0, carried.Minutes)
+        Assert.Equal(0.0, carried.Seconds)
     End Sub
 
 End Class
