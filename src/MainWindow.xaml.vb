@@ -374,7 +374,7 @@ Partial Public Class MainWindow
         ' The raw value is divided by 256. For example, 44800000 / 256 = 175000 lbs.
         MaxGrossWgt = Int((maxgrossweight.Value) / 256).ToString
 
-        aircraftWgt = Int(CInt(ps.GrossWeightLbs))
+        aircraftWgt = CInt(ps.GrossWeightLbs)
         Zero_FuelWgt = aircraftWgt - Int(ps.FuelWeightLbs)
 
         Dim maxFuelWgt As Decimal = Int(CType(ps.FuelCapacityUSGallons * 6.7, Decimal))
@@ -575,7 +575,6 @@ Error_Handler:
                 Dim parkingBrakeOffValue As Short = &H0
                 Dim parkingBrakeOnValue As Short = &H7FFF
                 Dim inflightLogDataStr As String = ""
-                Dim fltLogDataList As New ArrayList()   ' used for ACARS Tree - removed for PC performance
 
                 ' Check to see if any in-flight warnings must occur
                 ' Check to see if the landing lights turned on
@@ -859,9 +858,9 @@ Error_Handler:
                             ' since the last update sets climb (4) or descent (6); otherwise the
                             ' airborne phase is cruise (5). lastAlt starts at 0, so the first
                             ' airborne update usually reads as climb.
-                            If ((lastAlt + 100 < CType(Math.Round((alt.Value * 3.2808)), Double)) And (onGround.Value = 0)) Then
+                            If ((lastAlt + 100 < Math.Round(alt.Value * 3.2808)) And (onGround.Value = 0)) Then
                                 Phase = 4
-                            ElseIf (((lastAlt - 100) > CType(Math.Round((alt.Value * 3.2808)), Double)) And (onGround.Value = 0)) Then
+                            ElseIf (((lastAlt - 100) > Math.Round(alt.Value * 3.2808)) And (onGround.Value = 0)) Then
                                 Phase = 6
                             ElseIf (onGround.Value = 0) Then
                                 Phase = 5
@@ -895,13 +894,13 @@ Error_Handler:
                             ' Wind direction is scaled from 0 to 65536 into degrees. For example,
                             ' 16384 gives "090", and a speed of 12 makes "090012". TAT is divided
                             ' by 256 and TAS by 128.
-                            locationChangeMsg.Items.Add("/WIND " + CType((((windDir.Value) * 360) / (CType(65536, Double))), Double).ToString("000") + windSpd.Value.ToString("000") + " / TAT " + (TAT.Value / 256).ToString("00") + " / TAS " + (TAS.Value / 128).ToString("N0"))
+                            locationChangeMsg.Items.Add("/WIND " + (windDir.Value * 360 / 65536).ToString("000") + windSpd.Value.ToString("000") + " / TAT " + (TAT.Value / 256).ToString("00") + " / TAS " + (TAS.Value / 128).ToString("N0"))
                             locationChangeMsg.Items.Add("FOB " & Decimal.Round(ps.FuelWeightLbs).ToString)
                             locationChangeMsg.Items.Add("onGround Value: " & onGround.Value.ToString)
                             locationChangeMsg.Items.Add("parkingBrakeOn Value: " & parkingBrakeOnValue.ToString)
 
                             acarsMsgTreeView.Items.Add(locationChangeMsg)
-                            lastAlt = CType(Math.Round((alt.Value * 3.2808)), Double)
+                            lastAlt = Math.Round(alt.Value * 3.2808)
                             'Send PositionUpdateOnly
                             sendPositionUpdate()
                         End If
@@ -921,17 +920,16 @@ Error_Handler:
     ''' example, day 32 gives 1 February.
     ''' </summary>
     Public Sub getDateTime()
-        Dim dialDateTime(2) As DateTime
         Dim fsYear As Int16
         Dim fsDayOfYear As Int16
         fsYear = BitConverter.ToInt16(fsLocalDateTime.Value, 8)
-        fsTime = New DateTime(CType(fsYear, Integer), 1, 1, CType(fsLocalDateTime.Value(0), Integer),
-                                     CType(fsLocalDateTime.Value(1), Integer), CType(fsLocalDateTime.Value(2), Integer))
+        fsTime = New DateTime(fsYear, 1, 1, fsLocalDateTime.Value(0),
+                                     fsLocalDateTime.Value(1), fsLocalDateTime.Value(2))
 
         ' Zulu time takes only the hour from fsZuluHr. Minute, second and day of year come from
         ' the local block.
-        fsZuluTime = New DateTime(CType(fsYear, Integer), 1, 1, CType(fsZuluHr.Value(0), Integer),
-                                     CType(fsLocalDateTime.Value(1), Integer), CType(fsLocalDateTime.Value(2), Integer))
+        fsZuluTime = New DateTime(fsYear, 1, 1, fsZuluHr.Value(0),
+                                     fsLocalDateTime.Value(1), fsLocalDateTime.Value(2))
 
         fsDayOfYear = BitConverter.ToInt16(fsLocalDateTime.Value, 6)
         fsTime = fsTime.Add(New TimeSpan(fsDayOfYear - 1, 0, 0, 0))
@@ -1226,8 +1224,7 @@ Error_Handler:
         Distance = Math.Round(MilesTraveled, 2).ToString(specifier, CultureInfo.InvariantCulture)
 
         Route = routeTxtBx.Text
-        ' Matches remarkTxtBx's MaxLength of 98.
-        Comments = Strings.Left(remarkTxtBx.Text, 98)
+        Comments = Strings.Left(remarkTxtBx.Text, remarkTxtBx.MaxLength)
         CargoWgt = CarTxtBx.Text
         PaxCount = PAXTxtBx.Text
         ' Add the entires in the flight log for individual flight phases to the full flight log
@@ -1417,9 +1414,7 @@ Error_Handler:
         Dim DDLonVal As Double = DMS_To_DD(convDestCollection("LonDir").ToString(), convDestCollection("LonDeg"), convDestCollection("LonMin"), convDestCollection("LonSec"))
         Dim destLongitude As New FSUIPC.FsLongitude(DDLonVal)
 
-        Dim destPoint As New FSUIPC.FsLatLonPoint(destLatitude, destLongitude)
-
-        Return destPoint
+        Return New FSUIPC.FsLatLonPoint(destLatitude, destLongitude)
 
     End Function
 
@@ -1821,8 +1816,6 @@ Error_Handler:
     Private Sub LdateTextBox_TextChanged(sender As Object, e As TextChangedEventArgs) Handles LdateTextBox.TextChanged
         ' Check to see it date is using valid format
         Dim rgxDate As New System.Text.RegularExpressions.Regex("^((0[1-9]|1[012])-(0[1-9]|[12][0-9]|3[01])-(19|20)\d\d)$")
-        Dim Matchaacdate1 As Boolean
-        Matchaacdate1 = rgxDate.IsMatch(LdateTextBox.Text)
 
         If Not rgxDate.IsMatch(LdateTextBox.Text) Then
             LdateTextBox.Background = Brushes.Red
@@ -1845,8 +1838,6 @@ Error_Handler:
     Private Sub LtimeTextBox_TextChanged(sender As Object, e As TextChangedEventArgs) Handles LtimeTextBox.TextChanged
         ' Check to see it time is using valid format
         Dim rgxTime As New System.Text.RegularExpressions.Regex("^(0[0-9]|1[0-9]|2[0-3]):([0-5][0-9]):([0-5][0-9])$")
-        Dim Matchaactime As Boolean
-        Matchaactime = rgxTime.IsMatch(LtimeTextBox.Text)
 
         If Not rgxTime.IsMatch(LtimeTextBox.Text) Then
             LtimeTextBox.Background = Brushes.Red
@@ -2264,7 +2255,6 @@ Error_Handler:
     ''' </summary>
     Private Sub forceSendLog()
         Dim inflightLogStr As String = ""
-        Dim fltLogDataList As New ArrayList()   ' used for ACARS Tree - removed for PC performance
 
         'End logging
         flightEnded = True
